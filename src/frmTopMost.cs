@@ -104,6 +104,7 @@ public class frmTopMost : Form {
             this.label1.TabIndex = 0;
             this.label1.Text = "等待同步";
             this.label1.TextAlign = ContentAlignment.MiddleLeft;
+            this.label1.DoubleClick += new EventHandler(this.frmTopMost_DoubleClick);
             // 
             // timer1
             // 
@@ -125,6 +126,7 @@ public class frmTopMost : Form {
             this.TopMost = true;
             this.FormClosed += new FormClosedEventHandler(this.frmTopMost_FormClosed);
             this.Load += new EventHandler(this.frmTopMost_Load);
+            this.MouseDoubleClick += new MouseEventHandler(this.frmTopMost_MouseDoubleClick);
             this.ResumeLayout(false);
         }
 
