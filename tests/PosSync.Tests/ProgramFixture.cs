@@ -81,6 +81,14 @@ namespace PosSync.Tests
             return new DataBase().ExecuteScalar(sql);
         }
 
+        /// <summary>The rows of a table that the head office stand-in holds, as its JSON answer.</summary>
+        public static string HeadOfficeRows(string table)
+        {
+            Hashtable param = new Hashtable();
+            param.Add("inJsonParam", "{\"tableName\": \"" + table + "\", \"syncTime\": \"1900-01-01 10:00:00\"}");
+            return WebSvcCaller.QuerySoapWebServiceList(param, "http://127.0.0.1:8765/PosService.asmx", "DownLoadData")[0].Value;
+        }
+
         /// <summary>Puts rows into the head office stand-in through its upload method.</summary>
         public static string HeadOffice(string table, string rowsJson)
         {
