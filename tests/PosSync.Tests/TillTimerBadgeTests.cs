@@ -1,0 +1,128 @@
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using System.IO.Pipes;
+using System.Reflection;
+using System.Threading;
+using System.Windows.Forms;
+using Xunit;
+
+namespace PosSync.Tests
+{
+    [Collection("PosSync")]
+    public class TillTimerBadgeTests
+    {
+        private readonly ProgramFixture app;
+
+        public TillTimerBadgeTests(ProgramFixture app)
+        {
+            this.app = app;
+            ProgramFixture.Sql("delete from SYNC_SCHEDULE");
+        }
+
+        private static string AskLikeTheTill()
+        {
+            using (NamedPipeClientStream pipe = new NamedPipeClientStream(".", "syncAll", PipeDirection.In))
+            {
+                pipe.Connect(10000);
+                return new StreamReader(pipe).ReadLine();
+            }
+        }
+
+        private static bool Within(int seconds, Func<bool> condition)
+        {
+            for (DateTime end = DateTime.Now.AddSeconds(seconds); DateTime.Now < end; Thread.Sleep(200))
+            {
+                if (condition())
+                    return true;
+            }
+            return false;
+        }
+
+        [Fact]
+        public void TheTillsPipeAnswersTrueAfterUploadAndDownloadAndServesTheNextRequest()
+        {
+            Assert.Equal("True", AskLikeTheTill());
+            Assert.NotNull(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
+
+            ProgramFixture.WithSetting("product.xml", "<DestinationColumn>PRICE<", "<DestinationColumn>NO_SUCH_COLUMN<", () =>
+            {
+                ProgramFixture.Sql("delete from SYNC_SCHEDULE");
+                Assert.Equal("False", AskLikeTheTill());
+            });
+        }
+
+        [Fact]
+        public void OkRunsOnlyTheTickedEntries()
+        {
+            List<TimerModel> down = null;
+            app.OnUi(() => down = (List<TimerModel>)app.Field<DataGridView>("dgvDown").DataSource);
+            down[0].IsExcuted = true;
+            try
+            {
+                app.Click("btnOK");
+            }
+            finally
+            {
+                down[0].IsExcuted = false;
+            }
+            Assert.NotNull(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
+            Assert.Null(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'ProductCategory'"));
+        }
+
+        [Fact]
+        public void AnIntervalEntryRunsByItselfWhenDueAndRestartsItsCount()
+        {
+            TimerModel product = null;
+            app.OnUi(() => product = app.Field<List<TimerModel>>("stepList").Find(t => t.ClassName == "Product"));
+            DateTime before = DateTime.Now;
+            app.OnUi(() => product.TimerInfo = "2");
+            try
+            {
+                Assert.True(Within(20, () => ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'") != null));
+            }
+            finally
+            {
+                app.OnUi(() => product.TimerInfo = "600");
+            }
+            Assert.True(product.PreExcTime >= before.AddSeconds(-1));
+        }
+
+        [Fact]
+        public void ADailyEntryIsMarkedOnlyInItsSecond()
+        {
+            TimerModel daily = null;
+            app.OnUi(() => daily = app.Field<List<TimerModel>>("dateList")[0]);
+            string original = daily.TimerInfo;
+            app.OnUi(() => daily.TimerInfo = DateTime.Now.AddHours(1).ToString("HH:mm:ss"));
+            Thread.Sleep(2500);
+            Assert.False(daily.IsExcuted);
+            app.OnUi(() => daily.TimerInfo = DateTime.Now.AddSeconds(2).ToString("HH:mm:ss"));
+            try
+            {
+                Assert.True(Within(5, () => daily.IsExcuted));
+            }
+            finally
+            {
+                app.OnUi(() => { daily.TimerInfo = original; daily.IsExcuted = false; });
+            }
+        }
+
+        [Fact]
+        public void TheBadgeBlinksRedAfterAFailureAndBlackAfterASuccess()
+        {
+            frmTopMost badge = app.Field<frmTopMost>("myTopMost");
+            Label label = (Label)typeof(frmTopMost).GetField("label1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(badge);
+            Color color = Color.Empty;
+            Func<Color, bool> shows = c => Within(5, () => { app.OnUi(() => color = label.ForeColor); return color == c; });
+
+            app.OnUi(() => badge.changeLable("Product下载失败"));
+            Assert.True(shows(Color.Red));
+            Assert.True(shows(Color.Yellow));
+
+            app.OnUi(() => badge.changeLable("Product完成下载，共下载1数据"));
+            Assert.True(shows(Color.Black));
+        }
+    }
+}
