@@ -6,8 +6,8 @@ set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 mode=${1:-start}
 
-if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v gcc >/dev/null; then
-  apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete xvfb gcc
+if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v openbox >/dev/null || ! command -v gcc >/dev/null; then
+  apt-get update -q && DEBIAN_FRONTEND=noninteractive apt-get install -y -q mono-complete xvfb openbox gcc
 fi
 
 if [ "$mode" = test ]; then
@@ -28,7 +28,8 @@ trap 'kill $sql $office 2>/dev/null || true' EXIT
 sleep 2
 
 export MONO_IOMAP=all
-run() { if [ -n "${DISPLAY:-}" ]; then "$@"; else xvfb-run -a -s "-screen 0 1024x768x24" "$@"; fi; }
+# Without a display: Xvfb, with openbox as window manager so that windows minimize and restore.
+run() { if [ -n "${DISPLAY:-}" ]; then "$@"; else xvfb-run -a -s "-screen 0 1024x768x24" sh -c 'openbox >/dev/null 2>&1 & exec "$@"' sh "$@"; fi; }
 if [ "$mode" = test ]; then
   runner=$(ls -d ~/.nuget/packages/xunit.runner.console/*/tools/net48 | tail -n 1)
   # The runner sits beside the tests, so that PosSync's application folder is the test folder.
@@ -36,7 +37,7 @@ if [ "$mode" = test ]; then
   run mono "$data/bin/PosSync/xunit.console.exe" "$data/bin/PosSync/PosSync.Tests.dll" -noappdomain > "$data/tests.log" 2>&1 &
   # PosSync's pipe thread keeps the runner's process alive after the summary, so it is ended there.
   until grep -q "Total: .*Time:" "$data/tests.log"; do kill -0 $! 2>/dev/null || break; sleep 1; done
-  pkill -f "$data/bin/PosSync/xunit.console.exe" || true
+  pkill -f "^mono $data/bin/PosSync/xunit.console.exe" || true
   cat "$data/tests.log"
   awk -F'[:,] *' '/Total: .*Time:/ { print $2 - $4 - $6 - $8 " passed, " $4 + $6 " failed" }' "$data/tests.log"
   grep -q "Errors: 0, Failed: 0" "$data/tests.log"

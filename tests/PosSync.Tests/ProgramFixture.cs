@@ -48,10 +48,15 @@ namespace PosSync.Tests
             OnUi(() => Field<Button>(button).PerformClick());
         }
 
-        public string BadgeText()
+        public Label BadgeLabel()
         {
             frmTopMost badge = Field<frmTopMost>("myTopMost");
-            return ((Label)typeof(frmTopMost).GetField("label1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(badge)).Text;
+            return (Label)typeof(frmTopMost).GetField("label1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(badge);
+        }
+
+        public string BadgeText()
+        {
+            return BadgeLabel().Text;
         }
 
         /// <summary>Runs body with one line of a shipped settings file replaced, then restores it.</summary>

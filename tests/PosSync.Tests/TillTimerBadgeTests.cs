@@ -113,7 +113,7 @@ namespace PosSync.Tests
         public void TheBadgeBlinksRedAfterAFailureAndBlackAfterASuccess()
         {
             frmTopMost badge = app.Field<frmTopMost>("myTopMost");
-            Label label = (Label)typeof(frmTopMost).GetField("label1", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(badge);
+            Label label = app.BadgeLabel();
             Color color = Color.Empty;
             Func<Color, bool> shows = c => Within(5, () => { app.OnUi(() => color = label.ForeColor); return color == c; });
 
@@ -123,6 +123,28 @@ namespace PosSync.Tests
 
             app.OnUi(() => badge.changeLable("Product完成下载，共下载1数据"));
             Assert.True(shows(Color.Black));
+        }
+
+        /// <summary>Minimizes the main window as its minimize button does, then clicks as the user would.</summary>
+        private bool ComesBackAfterMinimizing(Action click)
+        {
+            FormWindowState state = FormWindowState.Normal;
+            Func<FormWindowState, bool> shows = s => Within(5, () => { app.OnUi(() => state = app.Form.WindowState); return state == s; });
+            app.OnUi(() => app.Form.WindowState = FormWindowState.Minimized);
+            Assert.True(shows(FormWindowState.Minimized));
+            app.OnUi(click);
+            return shows(FormWindowState.Normal);
+        }
+
+        [Fact]
+        public void AMinimizedMainWindowComesBackOnTheBadgesDoubleClickAndOnTheTrayIcon()
+        {
+            BindingFlags hidden = BindingFlags.Instance | BindingFlags.NonPublic;
+            Label label = app.BadgeLabel();
+            NotifyIcon tray = app.Field<NotifyIcon>("notifyIcon1");
+
+            Assert.True(ComesBackAfterMinimizing(() => typeof(Control).GetMethod("OnDoubleClick", hidden).Invoke(label, new object[] { EventArgs.Empty })));
+            Assert.True(ComesBackAfterMinimizing(() => typeof(NotifyIcon).GetMethod("OnMouseClick", hidden).Invoke(tray, new object[] { new MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0) })));
         }
     }
 }
