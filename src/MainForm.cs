@@ -1385,6 +1385,9 @@ namespace PosSync
             {
                 optDetail = optDetail.Substring(0, 199);
             }
+            // The line also goes onto the 日志 tab, on the UI thread: the till's syncAll thread logs too.
+            MethodInvoker showLine = delegate { rtbLog.AppendText(optDetail + Environment.NewLine); };
+            if (InvokeRequired) BeginInvoke(showLine); else showLine();
             try
             {
 

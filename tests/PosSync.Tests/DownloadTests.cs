@@ -27,11 +27,13 @@ namespace PosSync.Tests
             ProgramFixture.Sql("delete from MEMBER");
             ProgramFixture.Sql("insert into MEMBER (PARTY_ID, MEMBER_NAME, IS_SYNC) values ('M900', 'Shop member', '0')");
 
+            app.ClearLogTab();
             app.Click("btnDown");
 
             Assert.NotNull(Product("P001"));
             Assert.NotNull(ProgramFixture.Scalar("select START_TIME from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
             Assert.NotNull(ProgramFixture.Scalar("select 1 from OPR_LOG where OPR_DETAIL like 'Product完成下载，共下载%'"));
+            Assert.Contains("正在下载Product数据.......\nProduct完成下载，共下载", app.LogTab());
             // The shop's new member went up before the Member download, and came back synced.
             Assert.Equal("1", ProgramFixture.Scalar("select IS_SYNC from MEMBER where PARTY_ID = 'M900'"));
             Assert.Equal("Li Lei", ProgramFixture.Scalar("select MEMBER_NAME from MEMBER where PARTY_ID = 'M001'"));

@@ -48,6 +48,19 @@ namespace PosSync.Tests
             OnUi(() => Field<Button>(button).PerformClick());
         }
 
+        /// <summary>What the 日志 tab shows, read on the UI thread after what it had queued.</summary>
+        public string LogTab()
+        {
+            string text = null;
+            OnUi(() => text = Field<RichTextBox>("rtbLog").Text);
+            return text;
+        }
+
+        public void ClearLogTab()
+        {
+            OnUi(() => Field<RichTextBox>("rtbLog").Clear());
+        }
+
         public Label BadgeLabel()
         {
             frmTopMost badge = Field<frmTopMost>("myTopMost");

@@ -43,7 +43,9 @@ namespace PosSync.Tests
         [Fact]
         public void TheTillsPipeAnswersTrueAfterUploadAndDownloadAndServesTheNextRequest()
         {
+            app.ClearLogTab();
             Assert.Equal("True", AskLikeTheTill());
+            Assert.Contains("正在上传SaleOrder数据.......", app.LogTab());
             Assert.NotNull(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
 
             ProgramFixture.WithSetting("product.xml", "<DestinationColumn>PRICE<", "<DestinationColumn>NO_SUCH_COLUMN<", () =>
