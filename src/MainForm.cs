@@ -71,10 +71,11 @@ namespace PosSync
         string scaleId = "";
         /// <summary>
         /// Set while a download or an upload runs. The timers on the UI thread and the syncAll
-        /// thread both check these flags.
+        /// thread both check and set these flags, under runLock.
         /// </summary>
         bool isDwonRun = false;
         bool isUpRun = false;
+        readonly object runLock = new object();
 
         #endregion
 
@@ -248,22 +249,26 @@ namespace PosSync
         }
 
         /// <summary>
-        /// Downloads one entry and applies it. Returns false only when an exception is thrown,
-        /// which stops the callers' loops; a busy or skipped entry returns true.
+        /// Downloads one entry and applies it. Returns false when an exception is thrown or
+        /// another download is running, which stops the callers' loops; a skipped entry returns
+        /// true.
         /// </summary>
         private bool downLoad(TimerModel tm)
         {
             try
             {
                 addLogText("正在下载" + tm.ClassName + "数据.......");
-                // A request that arrives while another download runs is skipped but reported as
-                // success, so the caller's loop moves on instead of stopping.
-                if (isDwonRun)
+                // A request that arrives while another download runs is not done and is reported
+                // as a failure, so that the till is not told that it succeeded.
+                lock (runLock)
                 {
-                    addLogText("正在处理下载数据，等待下次处理.......");
-                    return true;
+                    if (isDwonRun)
+                    {
+                        addLogText("正在处理下载数据，等待下次处理.......");
+                        return false;
+                    }
+                    isDwonRun = true;
                 }
-                isDwonRun = true;
                 // Pending local rows of the same class are uploaded before downloading, so they
                 // reach the service before the download writes into the local tables. The upload
                 // result does not affect the download.
@@ -834,12 +839,15 @@ namespace PosSync
                 try
                 {
                     addLogText("正在上传" + tm.ClassName + "数据.......");
-                    if (isUpRun)
+                    lock (runLock)
                     {
-                        addLogText("正在处理上传数据，等待下次处理.......");
-                        return true;
+                        if (isUpRun)
+                        {
+                            addLogText("正在处理上传数据，等待下次处理.......");
+                            return false;
+                        }
+                        isUpRun = true;
                     }
-                    isUpRun = true;
                     string url = tm.Url;
 
                     string functionName = tm.FunctionName;
@@ -1332,8 +1340,8 @@ namespace PosSync
         //上传订单数据
         public bool UploadAll()
         {
-            // Stops at the first failure; uploads skipped as busy or after closing time count as
-            // success.
+            // Stops at the first failure, a busy upload included; uploads skipped after closing
+            // time count as success.
             bool flag = true;
 
             myTopMost.changeLable("开始上传数据");
@@ -1441,7 +1449,8 @@ namespace PosSync
                     Thread.Sleep(6000);
                     using (StreamWriter sw = new StreamWriter(pipeServer))
                     {
-                        myTopMost.TopMost = true;
+                        // This is the syncAll thread: the badge is changed on its own UI thread.
+                        myTopMost.BeginInvoke((MethodInvoker)delegate { myTopMost.TopMost = true; });
                         if (UploadAll())
                         {
                             if (DownLoadAll())

@@ -69,6 +69,8 @@ public class frmTopMost : Form {
         }
 
         public void changeLable(string text){
+            // The till's syncAll thread reports too: the label is changed on the badge's UI thread.
+            if(InvokeRequired){BeginInvoke(new Action<string>(changeLable),text);return;}
             // Any text containing this marker sets the failed state, and any other text clears it.
             // Null text throws here before the label changes.
             if(text.Contains("失败"))m_syncstate=false;

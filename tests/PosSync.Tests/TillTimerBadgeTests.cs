@@ -44,9 +44,31 @@ namespace PosSync.Tests
         public void TheTillsPipeAnswersTrueAfterUploadAndDownloadAndServesTheNextRequest()
         {
             app.ClearLogTab();
-            Assert.Equal("True", AskLikeTheTill());
+            // The pipe's thread leaves the badge's window to the badge's own UI thread.
+            bool checkedBefore = Control.CheckForIllegalCrossThreadCalls;
+            Control.CheckForIllegalCrossThreadCalls = true;
+            try
+            {
+                Assert.Equal("True", AskLikeTheTill());
+            }
+            finally
+            {
+                Control.CheckForIllegalCrossThreadCalls = checkedBefore;
+            }
             Assert.Contains("正在上传SaleOrder数据.......", app.LogTab());
             Assert.NotNull(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
+
+            // While another download runs, the till's downloads are not done, and it is told so.
+            FieldInfo downloading = typeof(MainForm).GetField("isDwonRun", BindingFlags.Instance | BindingFlags.NonPublic);
+            downloading.SetValue(app.Form, true);
+            try
+            {
+                Assert.Equal("False", AskLikeTheTill());
+            }
+            finally
+            {
+                downloading.SetValue(app.Form, false);
+            }
 
             ProgramFixture.WithSetting("product.xml", "<DestinationColumn>PRICE<", "<DestinationColumn>NO_SUCH_COLUMN<", () =>
             {
