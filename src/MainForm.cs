@@ -1126,21 +1126,22 @@ namespace PosSync
                                 {
                                     if(string.IsNullOrEmpty(wherePK))
                                     {
-                                        wherePK = mapping.SourceColumn + " in (SELECT " + mapping.SourceColumn + " from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " )";
+                                        wherePK = dm.SourceTable + "." + mapping.SourceColumn + " = " + dm.SourceTable + "_HIS." + mapping.SourceColumn;
                                     }
                                     else
                                     {
-                                        wherePK = wherePK + " AND  " + mapping.SourceColumn + " in (SELECT " + mapping.SourceColumn + " from  " + dm.SourceTable + " where IS_SYNC = '1'  " + sqlWhere + " )";
+                                        wherePK = wherePK + " AND  " + dm.SourceTable + "." + mapping.SourceColumn + " = " + dm.SourceTable + "_HIS." + mapping.SourceColumn;
                                     }
                                 }
                             }
                         }
 
-                        // History rows whose key values appear among the rows about to be archived
-                        // are deleted first, so the INSERT does not duplicate them.
+                        // History rows whose whole key, every key column together, appears among the
+                        // rows about to be archived are deleted first, so the INSERT does not
+                        // duplicate them.
                         if (!string.IsNullOrEmpty(wherePK))
                         {
-                            string deleteHISSql = " delete from  " + dm.SourceTable + "_HIS where " + wherePK + " ";
+                            string deleteHISSql = " delete from  " + dm.SourceTable + "_HIS where EXISTS (SELECT 1 from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " AND " + wherePK + ") ";
                             int deleteHISReult = db.updateData(deleteHISSql, null, conn, myTrans);
                         }
 

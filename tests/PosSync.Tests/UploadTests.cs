@@ -11,7 +11,7 @@ namespace PosSync.Tests
         public UploadTests(ProgramFixture app)
         {
             this.app = app;
-            foreach (string table in new[] { "SALE_ORDER", "SALE_ORDER_ITEM", "SALE_ORDER_HIS", "MEMBER", "INVENTORY_ITEM", "PRODUCT_STORE", "UPLOAD_RESULT" })
+            foreach (string table in new[] { "SALE_ORDER", "SALE_ORDER_ITEM", "SALE_ORDER_HIS", "SALE_ORDER_ITEM_HIS", "MEMBER", "INVENTORY_ITEM", "PRODUCT_STORE", "UPLOAD_RESULT" })
                 ProgramFixture.Sql("delete from " + table);
         }
 
@@ -69,6 +69,9 @@ namespace PosSync.Tests
             Order("O400", 5);
             Order("O401", 1);
             ProgramFixture.Sql("insert into SALE_ORDER_HIS values ('O399', '1001', 1, '" + DateTime.Now.AddDays(-12).ToString("yyyy-MM-dd HH:mm:ss") + "', '1')");
+            // Archived now: items (O400, 1) and (O398, 2); (O398, 1) was archived before and stays.
+            ProgramFixture.Sql("insert into SALE_ORDER_ITEM values ('O398', 2, 'P001', 1, '" + DateTime.Now.AddDays(-5).ToString("yyyy-MM-dd HH:mm:ss") + "', '0')");
+            ProgramFixture.Sql("insert into SALE_ORDER_ITEM_HIS values ('O398', 1, 'P001', 1, '" + DateTime.Now.AddDays(-1).ToString("yyyy-MM-dd HH:mm:ss") + "', '1')");
 
             app.Click("btnUpload");
 
@@ -77,6 +80,8 @@ namespace PosSync.Tests
             Assert.Null(ProgramFixture.Scalar("select 1 from SALE_ORDER where ORDER_ID = 'O400'"));
             Assert.Equal("1", ProgramFixture.Scalar("select IS_SYNC from SALE_ORDER where ORDER_ID = 'O401'"));
             Assert.Null(ProgramFixture.Scalar("select 1 from SALE_ORDER_HIS where ORDER_ID = 'O399'"));
+            Assert.NotNull(ProgramFixture.Scalar("select 1 from SALE_ORDER_ITEM_HIS where ORDER_ID = 'O398' and SEQ_ID = 1"));
+            Assert.NotNull(ProgramFixture.Scalar("select 1 from SALE_ORDER_ITEM_HIS where ORDER_ID = 'O398' and SEQ_ID = 2"));
         }
 
         [Fact]
