@@ -366,12 +366,15 @@ namespace PosSync
             try
             {
                 DataBase db = new DataBase();
-                SqlConnection conn = db.GetSqlConnection();
-                SqlTransaction myTrans = conn.BeginTransaction();
-                string deleteSql = "DELETE FROM  DOWNLOAD_LOG WHERE PRODUCT_STORE_ID = @PRODUCT_STORE_ID";
-                int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
-                // 提交事务
-                myTrans.Commit();
+                // Disposing the connection closes it, and rolls back a transaction left open.
+                using (SqlConnection conn = db.GetSqlConnection())
+                {
+                    SqlTransaction myTrans = conn.BeginTransaction();
+                    string deleteSql = "DELETE FROM  DOWNLOAD_LOG WHERE PRODUCT_STORE_ID = @PRODUCT_STORE_ID";
+                    int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
+                    // 提交事务
+                    myTrans.Commit();
+                }
             }
             catch (Exception ex)
             {
@@ -1323,12 +1326,14 @@ namespace PosSync
             {
                 myTopMost.changeLable("下载数据成功");
                 DataBase db = new DataBase();
-                SqlConnection conn = db.GetSqlConnection();
-                SqlTransaction myTrans = conn.BeginTransaction();
-                string deleteSql = "DELETE FROM DOWNLOAD_LOG  where PRODUCT_STORE_ID= @PRODUCT_STORE_ID";
-                int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
-                // 提交事务
-                myTrans.Commit();
+                using (SqlConnection conn = db.GetSqlConnection())
+                {
+                    SqlTransaction myTrans = conn.BeginTransaction();
+                    string deleteSql = "DELETE FROM DOWNLOAD_LOG  where PRODUCT_STORE_ID= @PRODUCT_STORE_ID";
+                    int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
+                    // 提交事务
+                    myTrans.Commit();
+                }
             }
             else
             {

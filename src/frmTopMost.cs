@@ -39,7 +39,7 @@ public class frmTopMost : Form {
             timer1.Start();
 
             // Reparent the badge onto the desktop shell window found by class name and title.
-            IntPtr hWndNew=FindWindow("Progman ","Program Manager ");
+            IntPtr hWndNew=FindWindow("Progman","Program Manager");
             SetParent(this.Handle,hWndNew);//dll
      
             
