@@ -53,8 +53,9 @@ Module mdlCombo
             ' SortOrder ascending puts the added entries first as --SELECT--, All, (Custom...),
             ' (Blank), (NonBlanks), then the table rows.
             strQry = "SELECT Id,DDD FROM (" & strQry & ") as Qry ORDER BY SortOrder ASC"
-            ' The default "2" is a column position, so table rows are then sorted by DDD.
-            strQry = strQry & "," & SortOrderField & " " & SortType
+            ' The default "2" is a column position, so table rows are then sorted by DDD. A column
+            ' name is sorted by through its alias dataSortOrderField, as the outer query has no other.
+            strQry = strQry & "," & If(IsNumeric(SortOrderField), SortOrderField, "dataSortOrderField") & " " & SortType
 
         Else
 
@@ -106,6 +107,8 @@ Module mdlCombo
         Dim dsSql As New DataSet
 
         conSqlDtr.Fill(dsSql)
+        ' Items can't be cleared while a DataSource from an earlier fill is set.
+        cbo.DataSource = Nothing
         cbo.Items.Clear()
         cbo.DataSource = dsSql.Tables(0)
         cbo.DisplayMember = "DDD"
@@ -179,9 +182,9 @@ Module mdlCombo
         If SortOrderField = "''" Then
             ' The rows are sorted again in memory. With a sort field, the added entries are placed
             ' only by how their '-999x' text compares with the table values.
-            dvSql = New DataView(dsSql.Tables(0), "", "SortOrder,DDD", DataViewRowState.OriginalRows)
+            dvSql = New DataView(dsSql.Tables(0), "", "SortOrder,DDD " & SortType, DataViewRowState.OriginalRows)
         Else
-            dvSql = New DataView(dsSql.Tables(0), "", "dataSortOrderField", DataViewRowState.OriginalRows)
+            dvSql = New DataView(dsSql.Tables(0), "", "dataSortOrderField " & SortType, DataViewRowState.OriginalRows)
         End If
 
         cbo.DisplayMember = "DDD"
