@@ -78,7 +78,7 @@ Module mdlGeneral
     Public Function RoundNextInt(ByVal fig As Double) As String
         With fig
 
-            Return CStr(Int(fig) + If(fig - Int(fig) >= 0, 1, 0))
+            Return CStr(Int(fig) + If(fig - Int(fig) > 0, 1, 0))
         End With
     End Function
     ''' <summary>
@@ -470,7 +470,7 @@ Module mdlGeneral
     Public Function checkValidEmail(ByVal strEmail As String) As Boolean
 
 
-        Dim pattern As New Regex("^[_a-z0-9-]+(.[a-z0-9-]+)@[a-z0-9-]+(.[a-z0-9-]+)*(.[a-z]{2,4})$")
+        Dim pattern As New Regex("^[_a-z0-9-]+(\.[a-z0-9-]+)*@[a-z0-9-]+(\.[a-z0-9-]+)*(\.[a-z]{2,4})$", RegexOptions.IgnoreCase)
 
         If pattern.IsMatch(Trim(strEmail)) Then
             Return True
@@ -490,14 +490,16 @@ Module mdlGeneral
         'To get the form level setttings value
         Dim retVal
         Dim strQuery As String = "SELECT SValue FROM SystemSettings WHERE APPName = " & strSQL("eSS_Sync") & " AND FormName = " & strSQL(formName) & " AND Settings = " & strSQL(settingsName)
-        Dim cmd As New SqlCommand(strQuery, conVal, sqlTran)
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
-            retVal = cmd.ExecuteScalar()
-            getFormSettings = retVal
-        Else
-            Err.Raise(-9999, "", settingsName & "not found contact Software vendor", MsgBoxStyle.Critical)
-            cmd.Dispose()
-        End If
+        Using cmd As New SqlCommand(strQuery, conVal, sqlTran)
+            ' No row gives Nothing, not DBNull: both are not found.
+            If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
+                retVal = cmd.ExecuteScalar()
+                getFormSettings = retVal
+            Else
+                Err.Raise(-9999, "", settingsName & "not found contact Software vendor", MsgBoxStyle.Critical)
+                cmd.Dispose()
+            End If
+        End Using
 
     End Function
 
@@ -576,7 +578,7 @@ Module mdlGeneral
         Dim cmd As New SqlCommand(strSQL, cn)
         cmd.Parameters.AddWithValue("@ConfirmCourse", If(strConfirmCourse, ""))
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseId = cmd.ExecuteScalar()
         Else
 
@@ -592,7 +594,7 @@ Module mdlGeneral
         Dim strSQL As String = "SELECT CoursePartId From USACoursePart  WHERE CourseId=" & CourseId & " AND PartId =" & PartId
         Dim cmd As New SqlCommand(strSQL, cn)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCoursePartId = cmd.ExecuteScalar()
         Else
 
@@ -610,7 +612,7 @@ Module mdlGeneral
 
         Dim cmd As New SqlCommand(strSQL, cn)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseSubjectId = cmd.ExecuteScalar()
         Else
 
@@ -632,7 +634,7 @@ Module mdlGeneral
 
         Dim cmd As New SqlCommand(strSQL, cn)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseSubjectAssessmentId = cmd.ExecuteScalar()
         Else
 
@@ -786,8 +788,9 @@ Module mdlGeneral
         appRevision = Fields(3)
 
 
-        If mustMajor > appMajor Or (mustMajor = appMajor And mustRelease > appMinor) Or _
-           (mustMajor = appMajor And mustMinor = appMinor And mustRevision > appRevision) Then
+        If mustMajor > appMajor Or (mustMajor = appMajor And mustMinor > appMinor) Or _
+           (mustMajor = appMajor And mustMinor = appMinor And mustRelease > appRelease) Or _
+           (mustMajor = appMajor And mustMinor = appMinor And mustRelease = appRelease And mustRevision > appRevision) Then
 
             uMsgE("You are trying to execute 'UAS' (" & strAppVersion & ") which is older than your current Version(" & strMustVersion & "). Contact Software Vendor.")
 
@@ -846,7 +849,7 @@ Module mdlGeneral
                 If responseString.Contains("Deleted successfully") Then
 
                 End If
-                wc.Dispose()
+                wx.Dispose()
 
             ElseIf strWebService = "Assessment Mark Entry Upload" Then
                 'upload
@@ -866,6 +869,8 @@ Module mdlGeneral
 
         Catch ex As Exception
             uMsgE("Error while uploading" & ex.Message)
+        Finally
+            wc.Dispose()
         End Try
 
 
@@ -915,7 +920,7 @@ Module mdlGeneral
         Dim cmd As New SqlCommand(strSQL, cn, tranObj)
         cmd.Parameters.AddWithValue("@ConfirmCourse", If(strConfirmCourse, ""))
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseId = cmd.ExecuteScalar()
         Else
 
@@ -928,7 +933,7 @@ Module mdlGeneral
         Dim strSQL As String = "SELECT CoursePartId From USACoursePart  WHERE CourseId=" & CourseId & " AND PartId =" & PartId
         Dim cmd As New SqlCommand(strSQL, cn, tranObj)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCoursePartId = cmd.ExecuteScalar()
         Else
 
@@ -943,7 +948,7 @@ Module mdlGeneral
 
         Dim cmd As New SqlCommand(strSQL, cn, tranObj)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseSubjectId = cmd.ExecuteScalar()
         Else
 
@@ -962,7 +967,7 @@ Module mdlGeneral
 
         Dim cmd As New SqlCommand(strSQL, cn, tranObj)
 
-        If Not IsDBNull(cmd.ExecuteScalar()) Then
+        If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
             getCourseSubjectAssessmentId = cmd.ExecuteScalar()
         Else
 
