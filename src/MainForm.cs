@@ -73,7 +73,7 @@ namespace PosSync
         /// Set while a download or an upload runs. The timers on the UI thread and the syncAll
         /// thread both check and set these flags, under runLock.
         /// </summary>
-        bool isDwonRun = false;
+        bool isDownRun = false;
         bool isUpRun = false;
         readonly object runLock = new object();
 
@@ -262,12 +262,12 @@ namespace PosSync
                 // as a failure, so that the till is not told that it succeeded.
                 lock (runLock)
                 {
-                    if (isDwonRun)
+                    if (isDownRun)
                     {
                         addLogText("正在处理下载数据，等待下次处理.......");
                         return false;
                     }
-                    isDwonRun = true;
+                    isDownRun = true;
                 }
                 // Pending local rows of the same class are uploaded before downloading, so they
                 // reach the service before the download writes into the local tables. The upload
@@ -317,7 +317,7 @@ namespace PosSync
                 {
                     if (tm.ClassName == "ProductPromo" || tm.ClassName == "ProductPromoCPDetail")
                     {
-                        isDwonRun = false;
+                        isDownRun = false;
                         return true;
                     }
                 }
@@ -335,7 +335,7 @@ namespace PosSync
                     }
                     addLogText(tm.ClassName + "完成下载，共下载" + i + "数据");
                     if (i > 0)
-                        myTopMost.changeLable(tm.ClassName + "完成下载，共下载" + i + "数据");
+                        myTopMost.changeLabel(tm.ClassName + "完成下载，共下载" + i + "数据");
                     if (tm.ClassName == "ProductPromoCPDetail")//下载促销数据完成时  删除表头
                     {
                         deleteDownloadLog();
@@ -344,17 +344,17 @@ namespace PosSync
                 else
                 {
                     addLogText(tm.ClassName + "下载失败");
-                    myTopMost.changeLable(tm.ClassName + "下载失败");
+                    myTopMost.changeLabel(tm.ClassName + "下载失败");
                 }
             }
             catch (Exception e)
             {
                 addLogText(tm.ClassName + "下载失败:" + e.Message);
-                myTopMost.changeLable(tm.ClassName + "下载失败:网络异常，请稍后再试");
-                isDwonRun = false;
+                myTopMost.changeLabel(tm.ClassName + "下载失败:网络异常，请稍后再试");
+                isDownRun = false;
                 return false;
             }
-            isDwonRun = false;
+            isDownRun = false;
             return true;
         }
 
@@ -681,7 +681,7 @@ namespace PosSync
             this.Close();
         }
 
-        private string ExcuteServiceCommon(string url, string nodePath, Object[] args)
+        private string ExecuteServiceCommon(string url, string nodePath, Object[] args)
         {
             string str = "";
             try
@@ -938,12 +938,12 @@ namespace PosSync
                         }
                         addLogText(tm.ClassName + "完成上传，共上传" + i + "数据");
                         if (dtCount > 0)
-                            myTopMost.changeLable(tm.ClassName + "完成上传，共上传" + i + "数据");
+                            myTopMost.changeLabel(tm.ClassName + "完成上传，共上传" + i + "数据");
                     }
                     else
                     {
                         addLogText(tm.ClassName + "上传失败");
-                        myTopMost.changeLable(tm.ClassName + "上传失败");
+                        myTopMost.changeLabel(tm.ClassName + "上传失败");
                         saveErrorLog(ur);
                     }
 
@@ -951,7 +951,7 @@ namespace PosSync
                 catch (Exception e)
                 {
                     addLogText(tm.ClassName + "上传失败:" + e.Message);
-                    myTopMost.changeLable(tm.ClassName + "上传失败:网络异常，请稍后再试");
+                    myTopMost.changeLabel(tm.ClassName + "上传失败:网络异常，请稍后再试");
                     isUpRun = false;
                     return false;
                 }
@@ -1313,7 +1313,7 @@ namespace PosSync
             // Stops at the first failed entry. On full success the store's DOWNLOAD_LOG rows are
             // deleted, so later downloads skip the promotion classes until new log rows appear.
             bool flag = true;
-            myTopMost.changeLable("开始下载数据");
+            myTopMost.changeLabel("开始下载数据");
             foreach (TimerModel tm in downList)
             {
                 if (!downLoad(tm))
@@ -1324,7 +1324,7 @@ namespace PosSync
             }
             if (flag)
             {
-                myTopMost.changeLable("下载数据成功");
+                myTopMost.changeLabel("下载数据成功");
                 DataBase db = new DataBase();
                 using (SqlConnection conn = db.GetSqlConnection())
                 {
@@ -1337,7 +1337,7 @@ namespace PosSync
             }
             else
             {
-                myTopMost.changeLable("下载数据失败");
+                myTopMost.changeLabel("下载数据失败");
             }
 
             return flag;
@@ -1350,7 +1350,7 @@ namespace PosSync
             // time count as success.
             bool flag = true;
 
-            myTopMost.changeLable("开始上传数据");
+            myTopMost.changeLabel("开始上传数据");
             foreach (TimerModel tm in upLoadList)
             {
                 if (!upLoad(tm))
@@ -1360,9 +1360,9 @@ namespace PosSync
                 }
             }
             if (flag)
-                myTopMost.changeLable("上传数据成功");
+                myTopMost.changeLabel("上传数据成功");
             else
-                myTopMost.changeLable("上传数据失败");
+                myTopMost.changeLabel("上传数据失败");
             return flag;
         }
 

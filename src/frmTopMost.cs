@@ -8,7 +8,7 @@ using System.Runtime.InteropServices;//dll
 
 namespace PosSync {
 public class frmTopMost : Form {
-        private Point ptMouseCurrrnetPos;
+        private Point ptMouseCurrentPos;
     private Point ptMouseNewPos;
     private Point ptFormPos;
     private Point ptFormNewPos;
@@ -68,9 +68,9 @@ public class frmTopMost : Form {
             }
         }
 
-        public void changeLable(string text){
+        public void changeLabel(string text){
             // The till's syncAll thread reports too: the label is changed on the badge's UI thread.
-            if(InvokeRequired){BeginInvoke(new Action<string>(changeLable),text);return;}
+            if(InvokeRequired){BeginInvoke(new Action<string>(changeLabel),text);return;}
             // Any text containing this marker sets the failed state, and any other text clears it.
             // Null text throws here before the label changes.
             if(text.Contains("失败"))m_syncstate=false;

@@ -59,7 +59,7 @@ namespace PosSync.Tests
             Assert.NotNull(ProgramFixture.Scalar("select 1 from SYNC_SCHEDULE where ENTITY_NAME = 'Product'"));
 
             // While another download runs, the till's downloads are not done, and it is told so.
-            FieldInfo downloading = typeof(MainForm).GetField("isDwonRun", BindingFlags.Instance | BindingFlags.NonPublic);
+            FieldInfo downloading = typeof(MainForm).GetField("isDownRun", BindingFlags.Instance | BindingFlags.NonPublic);
             downloading.SetValue(app.Form, true);
             try
             {
@@ -141,11 +141,11 @@ namespace PosSync.Tests
             Color color = Color.Empty;
             Func<Color, bool> shows = c => Within(5, () => { app.OnUi(() => color = label.ForeColor); return color == c; });
 
-            app.OnUi(() => badge.changeLable("Product下载失败"));
+            app.OnUi(() => badge.changeLabel("Product下载失败"));
             Assert.True(shows(Color.Red));
             Assert.True(shows(Color.Yellow));
 
-            app.OnUi(() => badge.changeLable("Product完成下载，共下载1数据"));
+            app.OnUi(() => badge.changeLabel("Product完成下载，共下载1数据"));
             Assert.True(shows(Color.Black));
         }
 
