@@ -119,10 +119,10 @@ namespace PosSync
 
                 // Step entries start counting from load, so their first run comes one interval
                 // later rather than at once.
-                DateTime sl = DateTime.Now;
+                DateTime now = DateTime.Now;
                 for (int i = 0; i < stepList.Count; i++)
                 {
-                    stepList[i].PreExcTime = sl;
+                    stepList[i].PreExcTime = now;
                 }
 
                 //表格页面显示刷新
@@ -758,17 +758,17 @@ namespace PosSync
                 {
                     Application.Restart();
                 }
-                DateTime sl = DateTime.Now;
+                DateTime now = DateTime.Now;
                 for (int i = 0; i < stepList.Count; i++)
                 {
                     // Step entries hold an interval in seconds; "300" runs every five minutes.
                     // PreExcTime is reset to the tick time, not the due time, so a late tick
                     // pushes later runs back.
                     DateTime dt = stepList[i].PreExcTime.AddSeconds(Convert.ToDouble(stepList[i].TimerInfo));
-                    if (dt <= sl)
+                    if (dt <= now)
                     {
                         stepList[i].IsExcuted = true;
-                        stepList[i].PreExcTime = sl;
+                        stepList[i].PreExcTime = now;
                     }
                 }
                 for (int i = 0; i < dateList.Count; i++)
@@ -776,9 +776,9 @@ namespace PosSync
                     // Date entries hold "HH:mm:ss", such as "02:30:00", and fire only in the exact
                     // matching second; a tick that misses that second skips the run for the day.
                     string[] timeList = dateList[i].TimerInfo.Split(new char[] { ':' });
-                    if (sl.Hour == Convert.ToInt32(timeList[0])
-                        && sl.Minute == Convert.ToInt32(timeList[1])
-                        && sl.Second == Convert.ToInt32(timeList[2]))
+                    if (now.Hour == Convert.ToInt32(timeList[0])
+                        && now.Minute == Convert.ToInt32(timeList[1])
+                        && now.Second == Convert.ToInt32(timeList[2]))
                     {
                         dateList[i].IsExcuted = true;
                     }
@@ -832,12 +832,12 @@ namespace PosSync
         /// Uploads rows selected by SQL kept in pos.ini and, on success, marks them synced.
         /// TableName lists entries separated by ';', each with at least four ':'-separated fields.
         /// Field 0 is the [UpSql] key in pos.ini and also the name of the UpLoad mapping file;
-        /// field 3 says whether the rows are flagged afterwards ("true"). When GetStoreCloseTime
+        /// field 3 says whether the rows are flagged afterwards ("true"). When IsStoreOpen
         /// returns false nothing is uploaded and true is returned.
         /// </summary>
         private bool upLoad(TimerModel tm)
         {
-            if (GetStoreCloseTime())
+            if (IsStoreOpen())
             {
                 try
                 {
@@ -873,7 +873,7 @@ namespace PosSync
                         {
                             dtTemp.TableName = strList[0];
                             // DisplayExpression only carries field 3 on to updateSyncFlag and
-                            // updateSyncFlag2.
+                            // moveSyncedRowsToHis.
                             dtTemp.DisplayExpression = strList[3];
                             ds.Tables.Add(dtTemp);
                         }
@@ -924,7 +924,7 @@ namespace PosSync
                         {
                             if (!string.IsNullOrEmpty(tm.DownType) && tm.DownType.Equals("HIS"))
                             {
-                                updateSyncFlag2(ds, tm);
+                                moveSyncedRowsToHis(ds, tm);
                             }
                         }
 
@@ -964,7 +964,7 @@ namespace PosSync
         /// Returns false only when this store has a CLOSE status row whose STORE_CLOSETIME has
         /// already passed; with no such row uploads go ahead.
         /// </summary>
-        private bool GetStoreCloseTime()
+        private bool IsStoreOpen()
         {
             StringBuilder sb = new StringBuilder();
 
@@ -1070,7 +1070,7 @@ namespace PosSync
         /// Moves synced rows into &lt;SourceTable&gt;_HIS. Rows are copied with SELECT *, so the
         /// _HIS table must have the same columns in the same order.
         /// </summary>
-        private void updateSyncFlag2(DataSet ds, TimerModel tm)
+        private void moveSyncedRowsToHis(DataSet ds, TimerModel tm)
         {
             DataBase db = new DataBase();
             SqlConnection conn = db.GetSqlConnection();
@@ -1101,16 +1101,16 @@ namespace PosSync
 
                         string sqlWhere = null;
 
-                        int synHisHour = 0;
+                        int syncHisDays = 0;
                         try
                         {
                             // SyncHisDay counts days. With "3", archiving is limited to rows whose
                             // CREATED_STAMP is before midnight three days before the server's
                             // current date. An empty, non-numeric or zero value archives all
                             // synced rows.
-                            if (!string.IsNullOrEmpty(tm.SyncHisDay) && int.TryParse(tm.SyncHisDay, out synHisHour) && synHisHour > 0 && !string.IsNullOrEmpty(currentDate))
+                            if (!string.IsNullOrEmpty(tm.SyncHisDay) && int.TryParse(tm.SyncHisDay, out syncHisDays) && syncHisDays > 0 && !string.IsNullOrEmpty(currentDate))
                             {
-                                sqlWhere = " AND CREATED_STAMP< dateadd(day," + (synHisHour * -1) + ",'" + currentDate + "') ";
+                                sqlWhere = " AND CREATED_STAMP< dateadd(day," + (syncHisDays * -1) + ",'" + currentDate + "') ";
                             }
                         }
                         catch (Exception ff)
@@ -1148,11 +1148,11 @@ namespace PosSync
                             int deleteHISReult = db.updateData(deleteHISSql, null, conn, myTrans);
                         }
 
-                        string updateSql = " INSERT into  " + dm.SourceTable + "_HIS SELECT * from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " ";
+                        string insertSql = " INSERT into  " + dm.SourceTable + "_HIS SELECT * from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " ";
                         string deleteSql = " delete from  " + dm.SourceTable + " where IS_SYNC <> '0' " + sqlWhere + " ";
                         // The copy runs before the delete so rows are in history before they leave
                         // the source table; both run in the same transaction.
-                        int result = db.updateData(updateSql, null, conn, myTrans);
+                        int result = db.updateData(insertSql, null, conn, myTrans);
                         int result1 = db.updateData(deleteSql, null, conn, myTrans);
                         // History older than 10 days by CREATED_STAMP is purged on every run.
                         string deleteHis = " delete from  " + dm.SourceTable + "_HIS where DATEDIFF(DAY,CREATED_STAMP,GETDATE())> 10";
@@ -1424,8 +1424,8 @@ namespace PosSync
             try
             {
                 // OPR_LOG entries older than three days are removed at every start.
-                string insertSql = "DELETE from opr_log where CREATED_stamp <= dateadd(day,-3,GETDATE())";
-                db.update(insertSql);
+                string deleteSql = "DELETE from opr_log where CREATED_stamp <= dateadd(day,-3,GETDATE())";
+                db.update(deleteSql);
             }
             catch (Exception ee)
             {
