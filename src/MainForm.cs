@@ -86,9 +86,9 @@ namespace PosSync
             InitializeComponent();
             // pos.ini is read from the parent of the application directory. BaseDirectory ends in
             // a separator, so appending "../" and taking the directory name gives that parent.
-            storeId = OperateIniFile.ReadIniData("System", "marketid", "", System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
-            config = OperateIniFile.ReadIniData("System", "config", "", System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
-            scaleId = OperateIniFile.ReadIniData("System", "scaleId", "", System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
+            storeId = OperateIniFile.ReadIniData("System", "marketid", "", Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
+            config = OperateIniFile.ReadIniData("System", "config", "", Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
+            scaleId = OperateIniFile.ReadIniData("System", "scaleId", "", Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory + "../") + "\\pos.ini");
             xmlBase = new XMLBase(config);
         }
 
@@ -130,9 +130,7 @@ namespace PosSync
                 dgvUpload.DataSource = upLoadList;
 
                 // syncAll blocks while waiting on the pipe, so it runs on its own thread.
-                ThreadStart threadStart = new ThreadStart(syncAll);
-                Thread thread = new Thread(threadStart);
-                thread.Start();
+                new Thread(syncAll).Start();
             }
             catch
             {
@@ -210,9 +208,8 @@ namespace PosSync
 
         private void saveSyncTime(string entityName, string syncTime)
         {
-            bool flag = false;
-            DateTime serverTime = new DateTime();
-            flag = DateTime.TryParse(syncTime, out serverTime);
+            DateTime serverTime;
+            bool flag = DateTime.TryParse(syncTime, out serverTime);
             // Only the calendar date is compared. A clock that is off by hours within the same day
             // is left alone, while one on a different date from the server is set to the server
             // time.
@@ -279,12 +276,6 @@ namespace PosSync
                         upLoad(up);
                     }
                 }
-                string url = tm.Url;
-
-                string functionName = tm.FunctionName;
-                bool isAll = false;
-                if (!string.IsNullOrEmpty(tm.DownType) && tm.DownType.Equals("All"))
-                    isAll = true;
                 //生成参数
                 Hashtable hashJson = new Hashtable();
 
@@ -300,11 +291,11 @@ namespace PosSync
                 hashJson.Add("syncTime", getSyncTime(tm));
 
                 Hashtable tableParam = new Hashtable();
-                string jsonString = Newtonsoft.Json.JsonConvert.SerializeObject(hashJson);
+                string jsonString = JsonConvert.SerializeObject(hashJson);
 
                 tableParam.Add("inJsonParam", jsonString);
 
-                List<PosMsg> msg = WebSvcCaller.QuerySoapWebServiceList(tableParam, url, functionName);
+                List<PosMsg> msg = WebSvcCaller.QuerySoapWebServiceList(tableParam, tm.Url, tm.FunctionName);
                 // Only the first message of the reply is read.
                 SyncResult sr = JsonConvert.DeserializeObject<SyncResult>(msg[0].Value);
                 DataSet ds = sr.data;
@@ -371,12 +362,12 @@ namespace PosSync
                 {
                     SqlTransaction myTrans = conn.BeginTransaction();
                     string deleteSql = "DELETE FROM  DOWNLOAD_LOG WHERE PRODUCT_STORE_ID = @PRODUCT_STORE_ID";
-                    int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
+                    db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
                     // 提交事务
                     myTrans.Commit();
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 
             }
@@ -391,7 +382,6 @@ namespace PosSync
         /// </summary>
         private bool updateData(DataSet ds, TimerModel tm)
         {
-            DataSet dsResult = new DataSet();
             DataBase db = new DataBase();
             SqlConnection conn = db.GetSqlConnection();
             using (SqlTransaction myTrans = conn.BeginTransaction())
@@ -403,16 +393,12 @@ namespace PosSync
                         if (dt == null || dt.Rows.Count < 1)
                             continue;
 
-
-                        DataTable Acceptdt = dt.Clone();
-                        DataMapping dm = null;
-
                         // The table name here is the mapping's SourceTable set by changeDtColName,
                         // so the same "<name>.xml" file is found again before the table is renamed
                         // to DestinationTable.
                         XMLBase xbase = new XMLBase(dt.TableName + ".xml");
                         string xmlString = xbase.ToString();
-                        dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
+                        DataMapping dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
                         dt.TableName = dm.DestinationTable;
                         List<CopyMapping> mappingPk = CopyMapping.GetPk(dm.cmList);
 
@@ -574,11 +560,9 @@ namespace PosSync
             DataBase db = new DataBase();
             foreach (DataTable dt in ds.Tables)
             {
-                DataMapping dm = null;
-
                 XMLBase xbase = new XMLBase(dt.TableName + ".xml");
                 string xmlString = xbase.ToString();
-                dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
+                DataMapping dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
 
 
                 DataTable dtTemp = new DataTable();
@@ -851,9 +835,6 @@ namespace PosSync
                         }
                         isUpRun = true;
                     }
-                    string url = tm.Url;
-
-                    string functionName = tm.FunctionName;
                     string[] sqlList = tm.TableName.Split(new char[] { ';' });
                     DataBase db = new DataBase();
 
@@ -899,15 +880,14 @@ namespace PosSync
                     Hashtable tableParam = new Hashtable();
                     try
                     {
-                    string jsonString = Newtonsoft.Json.JsonConvert.SerializeObject(table);
+                    string jsonString = JsonConvert.SerializeObject(table);
                     tableParam.Add("inJsonParam", jsonString);
                     }
                     catch (Exception ex) 
                     {
                         addLogText("错误" +ex.Message );
                     }
-                    List<PosMsg> posmsg = WebSvcCaller.QuerySoapWebServiceList(tableParam, url, functionName);
-                    int size = posmsg.Count;
+                    List<PosMsg> posmsg = WebSvcCaller.QuerySoapWebServiceList(tableParam, tm.Url, tm.FunctionName);
 
                     UploadResult ur = JsonConvert.DeserializeObject<UploadResult>(posmsg[0].Value);
 
@@ -983,7 +963,7 @@ namespace PosSync
                 {
                     storeInfo.STORE_CLOSETIME = dt[0].STORE_CLOSETIME;
                 }
-                if (storeInfo.STORE_CLOSETIME < System.DateTime.Now)
+                if (storeInfo.STORE_CLOSETIME < DateTime.Now)
                 {
                     return false;
                 }
@@ -1014,11 +994,9 @@ namespace PosSync
                         if (!dt.DisplayExpression.Equals("true"))
                             continue;
 
-                        DataMapping dm = null;
-
                         XMLBase xbase = new XMLBase("UpLoad\\" + dt.TableName + ".xml");
                         string xmlString = xbase.ToString();
-                        dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
+                        DataMapping dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
 
                         List<CopyMapping> mappingPk = CopyMapping.GetPk(dm.cmList);
 
@@ -1047,7 +1025,7 @@ namespace PosSync
                                 j++;
                             }
 
-                            int result = db.updateData(updateSql, chkparam, conn, myTrans);
+                            db.updateData(updateSql, chkparam, conn, myTrans);
                         }
 
                     }
@@ -1083,11 +1061,9 @@ namespace PosSync
                         if (!dt.DisplayExpression.Equals("true"))
                             continue;
 
-                        DataMapping dm = null;
-
                         XMLBase xbase = new XMLBase("UpLoad\\" + dt.TableName + ".xml");
                         string xmlString = xbase.ToString();
-                        dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
+                        DataMapping dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
 
                        
 
@@ -1113,7 +1089,7 @@ namespace PosSync
                                 sqlWhere = " AND CREATED_STAMP< dateadd(day," + (syncHisDays * -1) + ",'" + currentDate + "') ";
                             }
                         }
-                        catch (Exception ff)
+                        catch (Exception)
                         {
                         }
 
@@ -1145,18 +1121,18 @@ namespace PosSync
                         if (!string.IsNullOrEmpty(wherePK))
                         {
                             string deleteHISSql = " delete from  " + dm.SourceTable + "_HIS where EXISTS (SELECT 1 from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " AND " + wherePK + ") ";
-                            int deleteHISReult = db.updateData(deleteHISSql, null, conn, myTrans);
+                            db.updateData(deleteHISSql, null, conn, myTrans);
                         }
 
                         string insertSql = " INSERT into  " + dm.SourceTable + "_HIS SELECT * from  " + dm.SourceTable + " where IS_SYNC = '1' " + sqlWhere + " ";
                         string deleteSql = " delete from  " + dm.SourceTable + " where IS_SYNC <> '0' " + sqlWhere + " ";
                         // The copy runs before the delete so rows are in history before they leave
                         // the source table; both run in the same transaction.
-                        int result = db.updateData(insertSql, null, conn, myTrans);
-                        int result1 = db.updateData(deleteSql, null, conn, myTrans);
+                        db.updateData(insertSql, null, conn, myTrans);
+                        db.updateData(deleteSql, null, conn, myTrans);
                         // History older than 10 days by CREATED_STAMP is purged on every run.
                         string deleteHis = " delete from  " + dm.SourceTable + "_HIS where DATEDIFF(DAY,CREATED_STAMP,GETDATE())> 10";
-                        int resultDH = db.updateData(deleteHis, null, conn, myTrans);
+                        db.updateData(deleteHis, null, conn, myTrans);
 
                        
 
@@ -1185,7 +1161,7 @@ namespace PosSync
                 string insertSql = "insert into UPLOAD_RESULT values ('" + SqlText(ur.result) + "','" + SqlText(ur.tableName) + "','" + SqlText(ur.errMsg) + "')";
                 db.update(insertSql);
             }
-            catch (Exception ee)
+            catch (Exception)
             {
 
             }
@@ -1209,11 +1185,9 @@ namespace PosSync
                 foreach (DataTable dt in ds.Tables)
                 {
 
-                    DataMapping dm = null;
-
                     XMLBase xbase = new XMLBase("UpLoad\\" + dt.TableName + ".xml");
                     string xmlString = xbase.ToString();
-                    dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
+                    DataMapping dm = (DataMapping)XMLBase.Deserialize(typeof(DataMapping), xmlString);
 
 
                     DataTable dtTemp = new DataTable();
@@ -1261,9 +1235,9 @@ namespace PosSync
                 }
                 return dsResult;
             }
-            catch (Exception eee)
+            catch (Exception ex)
             {
-                logger.Error("changeDtColNameByUp" + eee.Message);
+                logger.Error("changeDtColNameByUp" + ex.Message);
                 return null;
             }
         }
@@ -1330,7 +1304,7 @@ namespace PosSync
                 {
                     SqlTransaction myTrans = conn.BeginTransaction();
                     string deleteSql = "DELETE FROM DOWNLOAD_LOG  where PRODUCT_STORE_ID= @PRODUCT_STORE_ID";
-                    int i = db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
+                    db.updateData(deleteSql, new SqlParameter[] { new SqlParameter("@PRODUCT_STORE_ID", storeId ?? "") }, conn, myTrans);
                     // 提交事务
                     myTrans.Commit();
                 }
@@ -1408,7 +1382,7 @@ namespace PosSync
                 string insertSql = "insert into OPR_LOG(OPR_TYPE_ID,PARTY_ID,COMPUTER,OPR_DETAIL,CREATED_STAMP,UPDATED_STAMP) values ('SYNC','System','" + SqlText(Dns.GetHostName()) + "','" + SqlText(optDetail) + "',GETDATE(),GETDATE())";
                 db.update(insertSql);
             }
-            catch (Exception ee)
+            catch (Exception)
             {
 
             }
@@ -1427,7 +1401,7 @@ namespace PosSync
                 string deleteSql = "DELETE from opr_log where CREATED_stamp <= dateadd(day,-3,GETDATE())";
                 db.update(deleteSql);
             }
-            catch (Exception ee)
+            catch (Exception)
             {
 
             }
@@ -1486,13 +1460,11 @@ namespace PosSync
             }
             try
             {
-                ThreadStart threadStart = new ThreadStart(syncAll);
-                Thread thread = new Thread(threadStart);
-                thread.Start();
+                new Thread(syncAll).Start();
             }
-            catch (Exception eeee)
+            catch (Exception ex)
             {
-                MessageBox.Show(eeee.Message);
+                MessageBox.Show(ex.Message);
             }
         }
 
