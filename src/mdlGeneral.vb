@@ -367,7 +367,6 @@ Module mdlGeneral
     Public Function isEmailValid(ByVal strEmail As String) As String
 
         Dim pattern As New Regex("^[a-zA-Z][\w\.-]*[a-zA-Z0-9]@[a-zA-Z0-9][\w\.-]*[a-zA-Z0-9]\.[a-zA-Z][a-zA-Z\.]*[a-zA-Z]$")
-        Dim retVal As String = ""
         Dim strEmails() As String = strEmail.Split(",")
 
         Dim lngCount As Integer = strEmails.Length
@@ -488,16 +487,13 @@ Module mdlGeneral
                                     Optional ByVal sqlTran As SqlTransaction = Nothing)
 
         'To get the form level setttings value
-        Dim retVal
         Dim strQuery As String = "SELECT SValue FROM SystemSettings WHERE APPName = " & strSQL("eSS_Sync") & " AND FormName = " & strSQL(formName) & " AND Settings = " & strSQL(settingsName)
         Using cmd As New SqlCommand(strQuery, conVal, sqlTran)
             ' No row gives Nothing, not DBNull: both are not found.
             If Not IsDBNull(If(cmd.ExecuteScalar(), DBNull.Value)) Then
-                retVal = cmd.ExecuteScalar()
-                getFormSettings = retVal
+                getFormSettings = cmd.ExecuteScalar()
             Else
                 Err.Raise(-9999, "", settingsName & "not found contact Software vendor", MsgBoxStyle.Critical)
-                cmd.Dispose()
             End If
         End Using
 
@@ -831,15 +827,11 @@ Module mdlGeneral
                     If str.Contains("upload successfully") Then
 
                     End If
-                    wc.Dispose()
                 End If
             ElseIf strWebService = "Mark Entry Import" Then
                 strPdfFileName = pdfFileName
                 strGetFileName = "downloadmarkentry.php"
-                Dim url As String = "http://" + webHostName + "/AdministrativeTools/" + strGetFileName + "?ORGID=" + orgID + pdfFileName
-                Dim jsonData As Byte() = wc.DownloadData("http://" & webHostName & "/AdministrativeTools/" & strGetFileName & "?ORGID=" & orgID & pdfFileName)
-                Dim length As Integer = jsonData.Length
-                wc.Dispose()
+                wc.DownloadData("http://" & webHostName & "/AdministrativeTools/" & strGetFileName & "?ORGID=" & orgID & pdfFileName)
 
             ElseIf strWebService = "Mark Entry Upload Cancel" Then
                 strGetFileName = "deletemarkentry.php"
@@ -862,7 +854,6 @@ Module mdlGeneral
                     If str.Contains("File Uploaded Successfully") Then
 
                     End If
-                    wc.Dispose()
                 End If
 
             End If
