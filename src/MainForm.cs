@@ -284,9 +284,9 @@ namespace PosSync
                 // nothing.
                 tm.TableName = tm.TableName.Replace("?", storeId);
                 tm.TableName = tm.TableName.Replace("!", scaleId);
-                DataBase dbf = new DataBase();
+                DataBase db = new DataBase();
                 string chk_logSql = "SELECT * FROM DOWNLOAD_LOG WHERE PRODUCT_STORE_ID = '" + SqlText(storeId) + "'";
-                List<Dictionary<string, object>> chk_log = dbf.getDictionaryList(chk_logSql);
+                List<Dictionary<string, object>> chk_log = db.getDictionaryList(chk_logSql);
                 hashJson.Add("tableName", tm.TableName);
                 hashJson.Add("syncTime", getSyncTime(tm));
 
@@ -300,7 +300,7 @@ namespace PosSync
                 SyncResult sr = JsonConvert.DeserializeObject<SyncResult>(msg[0].Value);
                 DataSet ds = sr.data;
 
-                var dt = changeDtColName(ds);
+                DataSet dsTemp = changeDtColName(ds);
                 // Without a DOWNLOAD_LOG row for this store the two promotion classes are skipped
                 // entirely; nothing is written and no sync time is saved. Those log rows are
                 // deleted after ProductPromoCPDetail completes and after DownLoadAll succeeds.
@@ -312,7 +312,7 @@ namespace PosSync
                         return true;
                     }
                 }
-                if (updateData(dt, tm))
+                if (updateData(dsTemp, tm))
                 {
                     saveSyncTime(tm.ClassName, sr.syncTime);
                     // Counts every received row, including those applied as updates or deletions.
